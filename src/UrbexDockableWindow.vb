@@ -948,6 +948,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
     Private Sub SetTableInfo()
         Try
             If _doc Is Nothing Then Exit Sub
+            UrbexViewer1.RemoveAllTableInfo()
             Dim map As IMap = _doc.FocusMap
             Dim info As String = String.Empty
             ' Only top-level layers are passed here. Any failure is silently ignored.
