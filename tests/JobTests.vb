@@ -122,6 +122,16 @@ Public Class JobTests
             Assert.Null(Harness.MessageOf(measure))
             Assert.Equal({12.5, 0.0, 12.5}, featureClass.Features.Select(Function(f) f.Value(3)))
             Assert.Equal({12.5, 0.0, 12.5}, FeatureClass.Open(h.File("buildings")).Features.Select(Function(f) f.Value(3)))
+
+            ' A layer inside a group is found too.
+            Dim grouped As New FeatureLayer(FeatureClass.Open(h.File("roads")), "grouped")
+            grouped.SelectionSet = New SelectionSet(CType(grouped.FeatureClass, FeatureClass), 0)
+            Dim group As New GroupLayer With {.Name = "group"}
+            group.Layers.Add(grouped)
+            h.Map.AddLayer(group)
+            h.Viewer.PickSaveTarget("grouped", "LENGTH")
+            Assert.Null(Harness.MessageOf(measure))
+            Assert.Equal(12.5, FeatureClass.Open(h.File("roads")).Features(0).Value(2))
         End Using
     End Sub
 
