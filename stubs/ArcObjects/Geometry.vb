@@ -161,13 +161,13 @@ Namespace ESRI.ArcGIS.Geometry
             Me.Points = points.ToList()
         End Sub
 
-        Public Overridable ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
+        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
             Get
                 Return Points.Count
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Point(ByVal index As Integer) As IPoint Implements IPointCollection.Point
+        Public ReadOnly Property Point(ByVal index As Integer) As IPoint Implements IPointCollection.Point
             Get
                 Return Points(index)
             End Get
@@ -223,13 +223,9 @@ Namespace ESRI.ArcGIS.Geometry
 
     ''' <summary>A polygon of exterior rings, each with its holes. Its points are all the rings' points.</summary>
     Public Class Polygon
-        Inherits PointCollection
+        Inherits GeometryBase
         Implements IPolygon4, IPointCollection4
         Public ReadOnly Rings As New List(Of Ring)
-
-        Public Sub New()
-            MyBase.New(New IPoint() {})
-        End Sub
 
         Private ReadOnly Property AllPoints As List(Of IPoint)
             Get
@@ -237,13 +233,13 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
 
-        Public Overrides ReadOnly Property PointCount As Integer
+        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
             Get
                 Return AllPoints.Count
             End Get
         End Property
 
-        Public Overrides ReadOnly Property Point(ByVal index As Integer) As IPoint
+        Public ReadOnly Property Point(ByVal index As Integer) As IPoint Implements IPointCollection.Point
             Get
                 Return AllPoints(index)
             End Get
