@@ -13,6 +13,7 @@ Imports ESRI.ArcGIS.Geometry
 Module ArcMapHost
     Private ReadOnly Actions As String = String.Join(Environment.NewLine, _
         "ArcMap: click <command> | tool <tool> <x> <y> | select <layer> <fid>... | extent <xmin> <ymin> <xmax> <ymax>", _
+        "        close (the viewer window)", _
         "        show <layer> | hide <layer> | map | graphics | table <layer> | new | open <a.shp>... | unregister", _
         "Viewer: overlays on|off | reload | layout <views, such as -OVO-> | mode <mode> <view> | point <x> <y>", _
         "        target <table> <field> | save on|off | option <CenterMapAtView|CenterViewAtMap|ShowVisibleExtents|ShowTotalExtents> on|off", _
@@ -83,6 +84,8 @@ Module ArcMapHost
                 extent.PutCoords(Number(words(1)), Number(words(2)), Number(words(3)), Number(words(4)))
                 map.Extent = extent
                 map.Refresh()
+            Case "close"
+                m_app.Windows(0).Show(False)
             Case "show", "hide"
                 Layer(words(1)).Visible = (words(0) = "show")
             Case "map"

@@ -116,8 +116,9 @@ Public NotInheritable Class UrbexShowViewerCommand
     End Sub
 
     Public Overrides Sub OnClick()
-        ' Each click docks the viewer panel on the left side.
+        ' Each click docks the viewer panel on the left side and shows it, also after it was closed.
         m_dockableWindow.Dock(esriDockFlags.esriDockLeft)
+        m_dockableWindow.Show(True)
     End Sub
 
     Private Sub SetupDockableWindow()

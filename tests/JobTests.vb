@@ -67,6 +67,10 @@ Public Class JobTests
             Dim window As Control = CType(h.App.Windows(0).Definition, Control)
             Assert.Equal(DockStyle.Left, window.Dock)
             Assert.Same(h.App.Frame, window.Parent)
+            ' The user closes the window; the command shows it again.
+            h.App.Windows(0).Show(False)
+            command.OnClick()
+            Assert.True(window.Visible)
         End Using
         For Each hook As IApplication In New IApplication() {New OtherApplication, New EmptyArcMap}
             Dim command As New UrbexShowViewerCommand

@@ -46,6 +46,7 @@ Namespace ESRI.ArcGIS.Framework
 
     Public Interface IDockableWindow
         Sub Dock(ByVal dockFlags As esriDockFlags)
+        Sub Show(ByVal show As Boolean)
         ReadOnly Property UserData As Object
     End Interface
 
@@ -99,6 +100,11 @@ Namespace ESRI.ArcGIS.Framework
             If dockFlags = esriDockFlags.esriDockLeft Then control.Dock = DockStyle.Left
             m_frame.Controls.Add(control)
             m_frame.Show()
+        End Sub
+
+        ''' <summary>Shows or hides the window, as the user does by closing it.</summary>
+        Public Sub Show(ByVal show As Boolean) Implements IDockableWindow.Show
+            CType(Definition, Control).Visible = show
         End Sub
 
         Public ReadOnly Property UserData As Object Implements IDockableWindow.UserData
