@@ -13,7 +13,7 @@ Imports ESRI.ArcGIS.Geometry
 Module ArcMapHost
     Private ReadOnly Actions As String = String.Join(Environment.NewLine, _
         "ArcMap: click <command> | tool <tool> <x> <y> | select <layer> <fid>... | extent <xmin> <ymin> <xmax> <ymax>", _
-        "        close (the viewer window)", _
+        "        close (the viewer window) | edit <layer> (start editing its workspace)", _
         "        show <layer> | hide <layer> | map | graphics | table <layer> | new | open <a.shp>... | unregister", _
         "Viewer: overlays on|off | reload | layout <views, such as -OVO-> | mode <mode> <view> | point <x> <y>", _
         "        target <table> <field> | save on|off | option <CenterMapAtView|CenterViewAtMap|ShowVisibleExtents|ShowTotalExtents> on|off", _
@@ -86,6 +86,9 @@ Module ArcMapHost
                 map.Refresh()
             Case "close"
                 m_app.Windows(0).Show(False)
+            Case "edit"
+                Dim editor As ESRI.ArcGIS.Editor.IEditor = m_app.FindExtensionByCLSID(New ESRI.ArcGIS.esriSystem.UID With {.Value = "esriEditor.Editor"})
+                editor.StartEditing(CType(Layer(words(1)).FeatureClass, IDataset).Workspace)
             Case "show", "hide"
                 Layer(words(1)).Visible = (words(0) = "show")
             Case "map"

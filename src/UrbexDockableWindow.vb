@@ -961,6 +961,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
     End Sub
 
     Public Sub SaveMeasurement(ByVal measure As Double, ByVal tablename As String, ByVal fieldname As String)
+        Dim startedEditing As Boolean = False
         Try
             If UrbexViewer1.SaveButtonChecked = False Then Exit Sub
             ' "<None>" means no target layer or field was chosen in the viewer. The comparison
@@ -998,7 +999,6 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                 Exit Sub
             End If
             Dim workspace As IWorkspace = CType(featureClass, IDataset).Workspace
-            _editor.StartEditing(workspace)
 
             Dim fields As IFields = featureClass.Fields
             ' FindField returns -1 when the field does not exist.
@@ -1021,6 +1021,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             ' A new edit session starts only when the editor is not already editing.
             If _editor.EditState <> esriEditState.esriStateEditing Then
                 _editor.StartEditing(workspace)
+                startedEditing = True
             End If
 
             ' One edit operation wraps all stores, so they undo as one step named "Save
@@ -1042,6 +1043,11 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             _editor.StopEditing(True)
 
         Catch ex As Exception
+            ' A failed save is undone: its edit operation is aborted and a session that it started
+            ' is ended unsaved, while the user's own session stays open. The user is told.
+            If _editor.EditState = esriEditState.esriStateEditing Then _editor.AbortOperation()
+            If startedEditing Then _editor.StopEditing(False)
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "BlomURBEX plug-in")
         End Try
 
     End Sub

@@ -2,6 +2,7 @@ Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geodatabase
@@ -105,6 +106,7 @@ Public Class JobTests
             Dim buildings As FeatureLayer = h.Layer("buildings")
             Dim featureClass As FeatureClass = CType(buildings.FeatureClass, FeatureClass)
             Dim measure As Action = Sub() h.Viewer.Measure("area", 12.5)
+            Dim editor As IEditor = h.App.FindExtensionByCLSID(New UID With {.Value = "esriEditor.Editor"})
             h.Viewer.SaveButtonChecked = True
             Assert.Null(Harness.MessageOf(measure))
             h.Viewer.PickSaveTarget("buildings", "AREA")
@@ -116,12 +118,19 @@ Public Class JobTests
                                               ({"buildings", "BUILT", "Field BUILT in layer buildings is not a valid type for measurements"})}
                 h.Viewer.PickSaveTarget(refusal(0), refusal(1))
                 Assert.Equal(refusal(2), Harness.MessageOf(measure))
+                Assert.Equal(esriEditState.esriStateNotEditing, editor.EditState)
             Next
+            ' A value that does not fit the field is refused with a message, and no edit session stays open.
+            h.Viewer.PickSaveTarget("buildings", "ID")
+            Assert.Equal("Arithmetic operation resulted in an overflow.", Harness.MessageOf(Sub() h.Viewer.Measure("area", 10000000000.0)))
+            Assert.Equal(esriEditState.esriStateNotEditing, editor.EditState)
             h.Viewer.PickSaveTarget("buildings", "AREA")
             h.Viewer.SaveButtonChecked = False
             measure()
             Assert.Equal({0.0, 0.0, 0.0}, featureClass.Features.Select(Function(f) f.Value(3)))
 
+            ' The user is editing already: the measurement goes into that session, which it saves.
+            editor.StartEditing(featureClass.Workspace)
             h.Viewer.SaveButtonChecked = True
             Assert.Null(Harness.MessageOf(measure))
             Assert.Equal({12.5, 0.0, 12.5}, featureClass.Features.Select(Function(f) f.Value(3)))

@@ -365,6 +365,7 @@ Namespace ESRI.ArcGIS.Editor
         Sub StartEditing(ByVal workspace As IWorkspace)
         ReadOnly Property EditState As esriEditState
         Sub StartOperation()
+        Sub AbortOperation()
         Sub StopOperation(ByVal menuText As String)
         Sub StopEditing(ByVal saveChanges As Boolean)
     End Interface
@@ -379,6 +380,7 @@ Namespace ESRI.ArcGIS.Editor
         Private m_state As esriEditState = esriEditState.esriStateNotEditing
 
         Public Sub StartEditing(ByVal workspace As IWorkspace) Implements IEditor.StartEditing
+            If m_state = esriEditState.esriStateEditing Then Throw New InvalidOperationException("An edit session is already started")
             m_workspace = CType(workspace, Workspace)
             m_state = esriEditState.esriStateEditing
         End Sub
@@ -393,6 +395,10 @@ Namespace ESRI.ArcGIS.Editor
         End Sub
 
         Public Sub StopOperation(ByVal menuText As String) Implements IEditor.StopOperation
+        End Sub
+
+        ''' <summary>Stored values are not kept per operation here, so there is nothing to undo.</summary>
+        Public Sub AbortOperation() Implements IEditor.AbortOperation
         End Sub
 
         Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing
