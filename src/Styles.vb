@@ -308,6 +308,7 @@ Module Styles
                 uv.AddBitmapSymbolInLayerStyle(layername, 0, False, CStr(bmpFilename), xoff, yoff, lAngle, _
                     CInt(transparency * 100 / 255.0), 1)
             End If
+            img.Dispose()
         End If
     End Sub
 
@@ -363,13 +364,13 @@ Module Styles
             brushdashcap = DashCap.Flat
             Select Case CType(symbol, ICartographicLineSymbol).Cap
                 Case esriLineCapStyle.esriLCSButt
-                    brushdashcap = DashCap.Triangle
+                    brushdashcap = DashCap.Flat
                 Case esriLineCapStyle.esriLCSRound
                     brushdashcap = DashCap.Round
                 Case esriLineCapStyle.esriLCSSquare
                     brushdashcap = DashCap.Flat
             End Select
-            brushdashstyle = DashStyle.Dot
+            brushdashstyle = DashStyle.Solid
             brushlinejoin = System.Drawing.Drawing2D.LineJoin.Miter
             Select Case CType(symbol, ICartographicLineSymbol).Join
                 Case esriLineJoinStyle.esriLJSBevel
@@ -540,11 +541,17 @@ Module Styles
         Dim i As Integer
         Dim img As Image
         Dim bmpFilename As Object
-        ' Without a cache folder the picture fill adds neither its texture nor its outline.
+        ' Without a cache folder or a cache file name the picture fill adds neither its texture
+        ' nor its outline.
         If uv.CacheFolder <> String.Empty Then
             img = AxConverter.GetPictureFromIPicture(symbol.Picture)
             bmpFilename = uv.GetNextCacheFile
+            If bmpFilename = String.Empty Then
+                img.Dispose()
+                Exit Sub
+            End If
             img.Save(CStr(bmpFilename))
+            img.Dispose()
             lineSymbol = symbol.Outline
             If TypeOf lineSymbol Is ISimpleLineSymbol Then
                 simpleLineSymbol = CType(lineSymbol, ISimpleLineSymbol)

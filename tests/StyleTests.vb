@@ -43,7 +43,8 @@ Public Class StyleTests
     <Fact>
     Public Sub LinesGivePensWithTheirDashCapJoinOffsetAndWidth()
         Dim line As New SimpleLineSymbol With {.Color = orange, .Width = 2}
-        ' The pen's dash style is the number of System.Drawing's DashStyle, solid for any other line style.
+        ' The pen's dash style is the number of System.Drawing's DashStyle, solid for any other line style
+        ' and for cartographic lines.
         Dim dashes As esriSimpleLineStyle() = {esriSimpleLineStyle.esriSLSInsideFrame, esriSimpleLineStyle.esriSLSDash, esriSimpleLineStyle.esriSLSDot, _
                                                esriSimpleLineStyle.esriSLSDashDot, esriSimpleLineStyle.esriSLSDashDotDot}
         For i As Integer = 0 To 4
@@ -52,18 +53,18 @@ Public Class StyleTests
         Next
 
         Dim cartographic As New CartographicLineSymbol With {.Color = orange, .Width = 3, .Offset = 4}
-        For Each capAndJoin As Object() In {({esriLineCapStyle.esriLCSButt, esriLineJoinStyle.esriLJSBevel, "Triangle", "Bevel"}), _
+        For Each capAndJoin As Object() In {({esriLineCapStyle.esriLCSButt, esriLineJoinStyle.esriLJSBevel, "Flat", "Bevel"}), _
                                             ({esriLineCapStyle.esriLCSRound, esriLineJoinStyle.esriLJSRound, "Round", "Round"}), _
                                             ({esriLineCapStyle.esriLCSSquare, esriLineJoinStyle.esriLJSMiter, "Flat", "Miter"})}
             cartographic.Cap = CType(capAndJoin(0), esriLineCapStyle)
             cartographic.Join = CType(capAndJoin(1), esriLineJoinStyle)
             Dim cap As String = CStr(capAndJoin(2))
-            Assert.Equal({String.Join(" ", "Pen 64 128 255 255", cap, "4 2", cap, cap, capAndJoin(3), "3")}, Style(cartographic))
+            Assert.Equal({String.Join(" ", "Pen 64 128 255 255", cap, "4 0", cap, cap, capAndJoin(3), "3")}, Style(cartographic))
         Next
 
         Dim multiLayer As New MultiLayerLineSymbol
         multiLayer.Layers.AddRange({cartographic, line})
-        Assert.Equal({"Pen 64 128 255 255 Flat 4 2 Flat Flat Miter 3", "Pen 64 128 255 255 Flat 0 4 Flat Flat Miter 2"}, Style(multiLayer))
+        Assert.Equal({"Pen 64 128 255 255 Flat 4 0 Flat Flat Miter 3", "Pen 64 128 255 255 Flat 0 4 Flat Flat Miter 2"}, Style(multiLayer))
     End Sub
 
     <Fact>
