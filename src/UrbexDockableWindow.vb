@@ -951,12 +951,12 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             UrbexViewer1.RemoveAllTableInfo()
             Dim map As IMap = _doc.FocusMap
             Dim info As String = String.Empty
-            ' Only top-level layers are passed here. Any failure is silently ignored.
+            ' Only top-level layers are passed here. A failure is shown to the user.
             For i As Integer = 0 To map.LayerCount - 1
                 SetTableInfoForLayer(map.Layer(i), info)
             Next
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

@@ -191,8 +191,8 @@ Partial Public NotInheritable Class UrbexTool
     End Sub
 
     Private Sub SetTableInfo()
-        ' Errors while filling are discarded without a message. The viewer has already moved,
-        ' and the table keeps whatever rows were added before the failure.
+        ' An error while filling is shown to the user. The viewer has already moved, and the
+        ' table keeps whatever rows were added before the failure.
         Try
             ' m_doc is only set in OnMouseUp, so this returns when the method is called before
             ' any click.
@@ -209,6 +209,7 @@ Partial Public NotInheritable Class UrbexTool
             Next
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
