@@ -13,7 +13,7 @@ Friend NotInheritable Class AxConverter
         Return AxHost.GetPictureFromIPicture(picture)
     End Function
 
-    Public Shared Function GetFontFormIFont(ByVal font As Object) As Font
+    Public Shared Shadows Function GetFontFromIFont(ByVal font As Object) As Font
         Return AxHost.GetFontFromIFont(font)
     End Function
 End Class

@@ -269,7 +269,7 @@ Module Styles
         letter = ChrW(symbol.CharacterIndex)   'convert ascii value in Unicode
         If Not symbol.Color.NullColor Then
             ColorCodeToRGB(symbol.Color.RGB, symred, symgreen, symblue)
-            ftFont = AxConverter.GetFontFormIFont(symbol.Font)
+            ftFont = AxConverter.GetFontFromIFont(symbol.Font)
             lAngle = 0 - CInt(symbol.Angle)
             ' The viewer receives only the font family name and the style text, such as "Bold,
             ' Italic". The size is rounded to a whole number.
