@@ -224,9 +224,9 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
     End Sub
 
     ''' <summary>
-    ''' Handles ObliqueLoaded. Only the view that loaded is queried, and only when it is oblique.
+    ''' Only the view that loaded is queried, and only when it is oblique.
     ''' </summary>
-    Private Sub UrbexViewer1_ObliqueChanged(ByVal id As String, ByVal width As Integer, ByVal height As Integer, ByVal ulx As Double, ByVal uly As Double, ByVal urx As Double, ByVal ury As Double, ByVal llx As Double, ByVal lly As Double, ByVal lrx As Double, ByVal lry As Double, ByVal ViewIndex As Integer) Handles UrbexViewer1.ObliqueLoaded
+    Private Sub UrbexViewer1_ObliqueLoaded(ByVal id As String, ByVal width As Integer, ByVal height As Integer, ByVal ulx As Double, ByVal uly As Double, ByVal urx As Double, ByVal ury As Double, ByVal llx As Double, ByVal lly As Double, ByVal lrx As Double, ByVal lry As Double, ByVal ViewIndex As Integer) Handles UrbexViewer1.ObliqueLoaded
         Try
             UpdateAllBounds()
             RefreshMap()
