@@ -764,7 +764,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
         Dim map As IMap = _doc.FocusMap
 
         ' The map's spatial reference is the target every overlay geometry is projected into.
-        Dim layerSR As ISpatialReference = map.SpatialReference
+        Dim mapSR As ISpatialReference = map.SpatialReference
         For Each layername As String In _layernames
             ' Each layer's features in this view are cleared before re-querying, so repeated
             ' extent changes do not accumulate. A layer hidden since the names were collected is
@@ -773,7 +773,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             UrbexViewer1.ClearLayer(layername, viewIndex, True)
             layer = GetLayerByName(map, layername, Nothing)
             If layer Is Nothing = False AndAlso layer.Visible = True Then
-                OverlayVectorLayer(layer, queryFilter, viewIndex, layerSR)
+                OverlayVectorLayer(layer, queryFilter, viewIndex, mapSR)
             End If
         Next
     End Sub
@@ -832,9 +832,9 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                 Dim polygonObject As IPolygon4
                 Dim exteriorRingBag As IGeometryBag
                 Dim enumExteriorRings As IEnumGeometry
-                Dim osrRing As IRing
+                Dim exteriorRing As IRing
                 Dim exteriorRingPoints As IPointCollection
-                Dim osrInteriorRing As IRing
+                Dim interiorRing As IRing
                 Dim interiorRingBag As IGeometryBag
                 Dim enumInteriorRings As IEnumGeometry
                 Dim interiorRingPoints As IPointCollection
@@ -882,12 +882,12 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                         enumExteriorRings = CType(exteriorRingBag, IEnumGeometry)
                         enumExteriorRings.Reset()
                         'Query the next geometry off the exterior ring enumerator
-                        osrRing = CType(enumExteriorRings.Next(), IRing)
+                        exteriorRing = CType(enumExteriorRings.Next(), IRing)
                         ' For each exterior ring, its own interior rings follow right after it.
                         ' EndPolygon then closes the whole feature.
-                        Do Until osrRing Is Nothing
+                        Do Until exteriorRing Is Nothing
                             'Get the exterior ring as a point collection
-                            exteriorRingPoints = CType(osrRing, IPointCollection)
+                            exteriorRingPoints = CType(exteriorRing, IPointCollection)
                             'Reset the vertex key
                             UrbexViewer1.StartAddingVertexes()
                             For iCounter1 = 0 To exteriorRingPoints.PointCount - 1
@@ -899,15 +899,15 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                             'Add the encapsulated vertices to the exterior ring on the screen
                             UrbexViewer1.AddExteriorRingFromVertexes(viewIndex)
                             'Reference the interior ring bag to the polygon
-                            interiorRingBag = polygonObject.InteriorRingBag(osrRing)
+                            interiorRingBag = polygonObject.InteriorRingBag(exteriorRing)
                             'Create an enumerator for the interior ring bag
                             enumInteriorRings = CType(interiorRingBag, IEnumGeometry)
                             enumInteriorRings.Reset()
                             'Query the next ring off the interior ring enumerator
-                            osrInteriorRing = CType(enumInteriorRings.Next(), IRing)
-                            Do Until osrInteriorRing Is Nothing
+                            interiorRing = CType(enumInteriorRings.Next(), IRing)
+                            Do Until interiorRing Is Nothing
                                 'Get the interior ring as a point collection
-                                interiorRingPoints = CType(osrInteriorRing, _
+                                interiorRingPoints = CType(interiorRing, _
                                     IPointCollection)
                                 'Reset the vertex key
                                 UrbexViewer1.StartAddingVertexes()
@@ -920,10 +920,10 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                                 'Add the encapsulated vertices to the interior ring on the screen
                                 UrbexViewer1.AddInteriorRingFromVertexes(viewIndex)
                                 'Query the next ring off the interior ring enumerator
-                                osrInteriorRing = CType(enumInteriorRings.Next, IRing)
+                                interiorRing = CType(enumInteriorRings.Next, IRing)
                             Loop
                             'Query the next ring off the exterior ring enumerator
-                            osrRing = CType(enumExteriorRings.Next(), IRing)
+                            exteriorRing = CType(enumExteriorRings.Next(), IRing)
                         Loop
                         'End the feature
                         UrbexViewer1.EndPolygon(layer.Name, viewIndex, True, True)
@@ -950,10 +950,10 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             If _doc Is Nothing Then Exit Sub
             UrbexViewer1.RemoveAllTableInfo()
             Dim map As IMap = _doc.FocusMap
-            Dim info As String = String.Empty
+            Dim parentUrbexID As String = String.Empty
             ' Only top-level layers are passed here. A failure is shown to the user.
             For i As Integer = 0 To map.LayerCount - 1
-                SetTableInfoForLayer(map.Layer(i), info)
+                SetTableInfoForLayer(map.Layer(i), parentUrbexID)
             Next
         Catch ex As Exception
             MsgBox(ex.Message)
