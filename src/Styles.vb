@@ -25,8 +25,6 @@ Module Styles
         uv.ClearBrushesInLayerStyle(layer.Name, 0, False)
 
         If TypeOf layer Is ESRI.ArcGIS.Carto.IFeatureLayer Then
-            Dim featureLayer As ESRI.ArcGIS.Carto.IFeatureLayer
-            featureLayer = CType(layer, ESRI.ArcGIS.Carto.IFeatureLayer)
             If TypeOf layer Is ESRI.ArcGIS.Carto.IGeoFeatureLayer Then
                 Dim geoFeatureLayer As ESRI.ArcGIS.Carto.IGeoFeatureLayer
                 geoFeatureLayer = CType(layer, ESRI.ArcGIS.Carto.IGeoFeatureLayer)

@@ -498,23 +498,22 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             polyElement.Geometry = CreatePolygon(ULx, ULy, URx, URy, LRx, LRy, LLx, LLy, _
                                                   _doc.FocusMap.SpatialReference)
             Dim simpleFillSymbol As ISimpleFillSymbol = New SimpleFillSymbol
-            Dim rgbColorA As IRgbColor = New RgbColor
+            Dim rgbColor As IRgbColor = New RgbColor
             ' Any colour other than "red" is drawn blue.
             If color = "red" Then
-                rgbColorA.Blue = 0
-                rgbColorA.Green = 0
-                rgbColorA.Red = 255
+                rgbColor.Blue = 0
+                rgbColor.Green = 0
+                rgbColor.Red = 255
             Else
-                rgbColorA.Blue = 255
-                rgbColorA.Green = 0
-                rgbColorA.Red = 0
+                rgbColor.Blue = 255
+                rgbColor.Green = 0
+                rgbColor.Red = 0
             End If
-            Dim rgbColorB As IRgbColor = New RgbColor
             ' A null fill leaves only the 2-point outline, so the imagery footprint does not hide
             ' the map.
             simpleFillSymbol.Style = esriSimpleFillStyle.esriSFSNull
             Dim pLineSymbol As ILineSymbol = New SimpleLineSymbol
-            pLineSymbol.Color = rgbColorA
+            pLineSymbol.Color = rgbColor
             pLineSymbol.Width = 2
             simpleFillSymbol.Outline = pLineSymbol
 
@@ -785,13 +784,9 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
         ' Layers with broken data sources are skipped.
         If Not layer.Valid Then Return
 
-        Dim iPoint As Int32 = 0
         Dim bAddedVertex As Boolean = False
-        Dim bOrtho As Boolean = (UrbexViewer1.GetViewType(viewIndex) = ViewTypeOrtho)
-        Dim iGeometryDimension As esriGeometryDimension
 
         Dim cursor As IFeatureCursor
-        Dim targetExtent As IEnvelope
         Dim feature As IFeature
         Dim geometry As IGeometry
 
@@ -799,14 +794,12 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             ' The cursor is non-recycling, so each feature is its own object. If the search fails,
             ' the layer is skipped with no message.
             cursor = CType(layer, IFeatureLayer).FeatureClass.Search(pQueryFilter, False)
-            targetExtent = CType(pQueryFilter, ISpatialFilter).Geometry
             feature = cursor.NextFeature
         Catch ex As Exception
             Return
         End Try
 
         While Not feature Is Nothing
-            iPoint += 1
             Try
                 geometry = feature.Shape
                 Dim spatRefName As String = geometry.SpatialReference.Name
@@ -822,7 +815,6 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                     geometry.Project(sr)
                 End If
 
-                iGeometryDimension = geometry.Dimension
                 Dim pointObject As IPoint
                 Dim multipointObject As IMultipoint
                 Dim pointCollectionObject As IPointCollection

@@ -13,12 +13,6 @@ Namespace ESRI.ArcGIS.Geometry
         esriGeometryRing = 11
     End Enum
 
-    Public Enum esriGeometryDimension
-        esriGeometry0Dimension = 1
-        esriGeometry1Dimension = 2
-        esriGeometry2Dimension = 4
-    End Enum
-
     Public Interface ISpatialReference
         ReadOnly Property Name As String
     End Interface
@@ -26,7 +20,6 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface IGeometry
         Property SpatialReference As ISpatialReference
         Sub Project(ByVal newReferenceSystem As ISpatialReference)
-        ReadOnly Property Dimension As esriGeometryDimension
         ReadOnly Property GeometryType As esriGeometryType
     End Interface
 
@@ -118,19 +111,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
             SpatialReference = newReferenceSystem
         End Sub
-
-        Public ReadOnly Property Dimension As esriGeometryDimension Implements IGeometry.Dimension
-            Get
-                Select Case GeometryType
-                    Case esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryMultipoint
-                        Return esriGeometryDimension.esriGeometry0Dimension
-                    Case esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryRing
-                        Return esriGeometryDimension.esriGeometry1Dimension
-                    Case Else
-                        Return esriGeometryDimension.esriGeometry2Dimension
-                End Select
-            End Get
-        End Property
     End Class
 
     Public Class Point
