@@ -191,7 +191,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                 For i As Integer = 1 To 5
                     If UrbexViewer1.IsViewActive(i) = True Then
                         Dim queryFilter As IQueryFilter = GetQueryFilter(i, sr)
-                        If queryFilter Is Nothing = False Then
+                        If queryFilter IsNot Nothing Then
                             AddFeatures(i, queryFilter)
                             Dim bOblique As Boolean = (UrbexViewer1.GetViewType(i) = ViewTypeOblique)
                             For Each layername As String In _layernames
@@ -236,7 +236,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                 Dim sr As ISpatialReference = _doc.FocusMap.SpatialReference
                 If UrbexViewer1.IsViewActive(ViewIndex) = True AndAlso UrbexViewer1.GetViewType(ViewIndex) = ViewTypeOblique Then
                     Dim queryFilter As IQueryFilter = GetQueryFilter(ViewIndex, sr)
-                    If queryFilter Is Nothing = False Then
+                    If queryFilter IsNot Nothing Then
                         AddFeatures(ViewIndex, queryFilter)
                         For Each layername As String In _layernames
                             _application.StatusBar.Message(0) = "Wait. Adding vector overlays to view " & ViewIndex & " from layer " & layername & " ..."
@@ -269,7 +269,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                     If UrbexViewer1.IsViewActive(i) = True Then
                         Console.WriteLine(i.ToString + " is active view")
                         Dim queryFilter As IQueryFilter = GetQueryFilter(i, sr)
-                        If queryFilter Is Nothing = False Then
+                        If queryFilter IsNot Nothing Then
                             AddFeatures(i, queryFilter)
                             Dim bOblique As Boolean = (UrbexViewer1.GetViewType(i) = ViewTypeOblique)
                             For Each layername As String In _layernames
@@ -296,10 +296,9 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
 
     Private Sub UrbexViewer1_SelectedPointChanged(ByVal x As Double, ByVal y As Double) Handles UrbexViewer1.SelectedPointChanged
         Try
-            ' Reads as (_selectedx = x) = False, so it is true when either coordinate differs. NaN
-            ' never equals anything, so the first event after start-up always stores the point and
-            ' redraws.
-            If _selectedx = x = False Or _selectedy = y = False Then
+            ' True when either coordinate differs. NaN differs from everything, so the first event
+            ' after start-up always stores the point and redraws.
+            If _selectedx <> x Or _selectedy <> y Then
                 _selectedx = x
                 _selectedy = y
                 RefreshMap()
@@ -314,7 +313,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             ' Only view 3's extent event moves the selected point. The map is refreshed just after
             ' either way.
             If ViewIndex = 3 Then
-                If _selectedx = x = False Or _selectedy = y = False Then
+                If _selectedx <> x Or _selectedy <> y Then
                     _selectedx = x
                     _selectedy = y
                 End If
@@ -334,7 +333,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
                     ' overlays in the ObliqueLoaded handler.
                     If UrbexViewer1.IsViewActive(i) = True AndAlso UrbexViewer1.GetViewType(i) = ViewTypeOrtho Then
                         Dim queryFilter As IQueryFilter = GetQueryFilter(i, sr)
-                        If queryFilter Is Nothing = False Then
+                        If queryFilter IsNot Nothing Then
                             AddFeatures(i, queryFilter)
                             For Each layername As String In _layernames
                                 _application.StatusBar.Message(0) = "Wait. Adding vector overlays to view " & i & " from layer " & layername & " ..."
@@ -370,7 +369,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             For i As Integer = 1 To 5
                 If UrbexViewer1.IsViewActive(i) = True Then
                     Dim queryFilter As IQueryFilter = GetQueryFilter(i, sr)
-                    If queryFilter Is Nothing = False Then
+                    If queryFilter IsNot Nothing Then
                         AddFeatures(i, queryFilter)
                         Dim bOblique As Boolean = (UrbexViewer1.GetViewType(i) = ViewTypeOblique)
                         For Each layername As String In _layernames
@@ -662,7 +661,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             ' expanded. A group inside a group reaches the Else branch, fails the IFeatureLayer
             ' test and is skipped.
             For i As Int32 = map.LayerCount - 1 To 0 Step -1
-                layer = CType(map.Layer(i), ILayer)
+                layer = map.Layer(i)
                 If TypeOf layer Is IGroupLayer Then
                     For j As Int32 = CType(layer, ICompositeLayer).Count - 1 To 0 Step -1
                         GetLayerNames(CType(layer, ICompositeLayer).Layer(j))
@@ -690,7 +689,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             UrbexViewer1.AddVectorLayer(layerName, viewIndex, activeViews, False, False)
             'apply style to internal vector layers
             Dim layer As ILayer = GetLayerByName(map, layerName, Nothing)
-            If layer Is Nothing = False Then
+            If layer IsNot Nothing Then
                 ' Style is applied only when a layer of that name is still found in the focus map.
                 Styles.SetVectorLayerStyle(UrbexViewer1, layer)
             End If
@@ -771,7 +770,7 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
             UrbexViewer1.RemoveAllFeatures(layername, viewIndex, True)
             UrbexViewer1.ClearLayer(layername, viewIndex, True)
             layer = GetLayerByName(map, layername, Nothing)
-            If layer Is Nothing = False AndAlso layer.Visible = True Then
+            If layer IsNot Nothing AndAlso layer.Visible = True Then
                 OverlayVectorLayer(layer, queryFilter, viewIndex, mapSR)
             End If
         Next
@@ -956,9 +955,8 @@ Partial Public Class UrbexDockableWindow : Inherits UserControl
         Dim startedEditing As Boolean = False
         Try
             If UrbexViewer1.SaveButtonChecked = False Then Exit Sub
-            ' "<None>" means no target layer or field was chosen in the viewer. The comparison
-            ' reads as (tablename = "<None>") = True.
-            If tablename = "<None>" = True Or fieldname = "<None>" = True Then Exit Sub
+            ' "<None>" means no target layer or field was chosen in the viewer.
+            If tablename = "<None>" Or fieldname = "<None>" Then Exit Sub
             If _doc Is Nothing Then Return
 
             Dim map As IMap = _doc.FocusMap
